@@ -180,7 +180,8 @@ Namespace TTSeqCreator
             End Try
         End Function
         ''' <summary>
-        ''' Follows the same steps and rules as the overload without prefix and suffix arguments.
+        ''' Follows the same steps and rules as the overload without prefix and suffix arguments, but
+        ''' formats with the caller's prefix and suffix instead of the stored ones.
         ''' </summary>
         Public Function GetNextValue(ByVal UniqueId As String, ByVal strPurpose As String, ByVal strPrefixVal As String, ByVal strsuffixVal As String, Optional ByVal StrLocation As String = "") As String
             '**********************************************************************************************
@@ -230,16 +231,8 @@ Namespace TTSeqCreator
                 Else
                     IntMax = CollSeqDetails.Item(7)
                 End If
-                If IsDBNull(CollSeqDetails.Item(4)) Then
-                    strPrefix = ""
-                Else
-                    strPrefix = CollSeqDetails.Item(4)
-                End If
-                If IsDBNull(CollSeqDetails.Item(5)) Then
-                    strSufix = ""
-                Else
-                    strSufix = CollSeqDetails.Item(5)
-                End If
+                strPrefix = strPrefixVal
+                strSufix = strsuffixVal
 
                 DSobj = New DataSet
                 DSobj.DataSetName = "Table"
