@@ -1,0 +1,36 @@
+-- Customer signatures (TTSignature) and the audit log (TTAuditTrail.DAL_AuditTrial).
+CREATE TABLE IF NOT EXISTS SAM_Signature (
+  CustID VARCHAR(50) NOT NULL,
+  AccID VARCHAR(50) NOT NULL,
+  Signature LONGBLOB NULL,
+  PRIMARY KEY (CustID, AccID)
+);
+
+CREATE TABLE IF NOT EXISTS SAM_AuditLog (
+  AuditID INT AUTO_INCREMENT PRIMARY KEY,
+  AccessType VARCHAR(50) NULL,
+  UserId VARCHAR(50) NULL,
+  ResID VARCHAR(100) NULL,
+  OprnTime VARCHAR(60) NULL,
+  Oprn VARCHAR(200) NULL
+);
+
+DELIMITER //
+
+CREATE OR REPLACE PROCEDURE INSERT_SIGNATURE(IN p_CustID VARCHAR(50), IN p_AccID VARCHAR(50), IN p_Signature LONGBLOB)
+BEGIN
+  REPLACE INTO SAM_Signature (CustID, AccID, Signature) VALUES (p_CustID, p_AccID, p_Signature);
+END //
+
+CREATE OR REPLACE PROCEDURE GET_SIGNATURE(IN p_CustID VARCHAR(50), IN p_AccID VARCHAR(50))
+BEGIN
+  SELECT Signature FROM SAM_Signature WHERE CustID = p_CustID AND AccID = p_AccID;
+END //
+
+CREATE OR REPLACE PROCEDURE SAM_sInsAuditLog(IN AccessType VARCHAR(50), IN UserId VARCHAR(50), IN ResID VARCHAR(100),
+  IN OprnTime VARCHAR(60), IN Oprn VARCHAR(200))
+BEGIN
+  INSERT INTO SAM_AuditLog (AccessType, UserId, ResID, OprnTime, Oprn) VALUES (AccessType, UserId, ResID, OprnTime, Oprn);
+END //
+
+DELIMITER ;
