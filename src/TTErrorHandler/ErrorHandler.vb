@@ -115,13 +115,13 @@ Public Class ErrorHandler
 
         ' When logging is off, nothing is written and no file is created.
         If p_blnLogError = True Then
-            ' PropAppPath must not end in a backslash, since one is added here.
-            If File.Exists(p_strAppPath & "\TTErrors.xml") Then
+            ' The log is TTErrors.xml in the PropAppPath folder, joined with the OS's separator.
+            If File.Exists(Path.Combine(p_strAppPath, "TTErrors.xml")) Then
                 Dim doc1 As New Xml.XmlDocument()
                 ' Without a resolver, DTD and external entity references in the log are not
                 ' fetched on load.
                 doc1.XmlResolver = Nothing
-                doc1.Load(p_strAppPath & "\TTErrors.xml")
+                doc1.Load(Path.Combine(p_strAppPath, "TTErrors.xml"))
                 Dim x3 As XmlNode = doc1.SelectSingleNode("ErrorLog")
                 ' Names continue from the child count. With 3 entries, the new node is
                 ' "ErrorMsg4".
@@ -141,11 +141,11 @@ Public Class ErrorHandler
 
                 'And add it to the end of the document
                 nodeRoot.InsertAfter(node, nodeRoot.LastChild)
-                doc1.Save(p_strAppPath & "\TTErrors.xml")
+                doc1.Save(Path.Combine(p_strAppPath, "TTErrors.xml"))
 
             Else
                 'this is for the first Error Record  
-                XWriter = New XmlTextWriter(p_strAppPath & "\TTErrors.xml", System.Text.Encoding.UTF8)
+                XWriter = New XmlTextWriter(Path.Combine(p_strAppPath, "TTErrors.xml"), System.Text.Encoding.UTF8)
                 XWriter.WriteStartDocument(False)
                 XWriter.WriteStartElement("ErrorLog")
                 XWriter.WriteStartElement("ErrorMsg1")
