@@ -145,7 +145,7 @@ Namespace TTDeveloper
                             If (intcounter = 1 Or intcounter = 3) And Len(strnum) = 3 Then strstr = " One"
                             If intcounter = 2 And Len(strnum) = 2 Then strstr = " One"
                             If Len(strnum) = 1 Then strstr = " One"
-                            If intcounter = 3 And temp(intcounter - 1) = "1" Then strstr = " Eleven"
+                            If ((intcounter = 3 And Len(strnum) = 3) Or (intcounter = 2 And Len(strnum) = 2)) And temp(intcounter - 1) = "1" Then strstr = " Eleven"
                         Case "2"
                             strstr = " Two"
                             If (intcounter = 2 And Len(strnum) = 3) Or (intcounter = 1 And Len(strnum) = 2) Then strstr = " Twenty"
