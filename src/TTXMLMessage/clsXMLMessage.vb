@@ -134,8 +134,8 @@ Namespace TTXMLMessage
                 ReDim colTable(elemList.Count)
                 k = 1
                 For i = 0 To elemList.Count - 1
+                    colTable(i) = New Collection
                     For j = 0 To elemList.Item(i).ChildNodes.Count - 1
-                        colTable(i) = New Collection
                         ' k runs across all rows starting at 1 and is added to the field name to
                         ' form the key (CODE1, NAME2, CODE3 and so on), so keys stay unique within
                         ' a Collection.
@@ -217,8 +217,8 @@ Namespace TTXMLMessage
                 ReDim colTable(elemList.Count)
                 k = 1
                 For i = 0 To elemList.Count - 1
+                    colTable(i) = New Collection
                     For j = 0 To elemList.Item(i).ChildNodes.Count - 1
-                        colTable(i) = New Collection
                         colTable(i).Add(elemList.Item(i).ChildNodes.Item(j).InnerText, elemList.Item(i).ChildNodes.Item(j).Name + CStr(k))
                         k = k + 1
                     Next
