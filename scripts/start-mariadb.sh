@@ -3,6 +3,7 @@
 # in a temporary folder, creates the database and user that src/LORDETRAFRW.config names, and loads
 # every file of src/Database/. Leaves the server running; safe to run twice.
 set -eu
+export PATH="$PATH:/usr/sbin:/sbin"
 cd "$(dirname "$0")/.."
 cnstr=$(grep -o 'key="ConnectionString" value="[^"]*"' src/LORDETRAFRW.config | sed 's/.*value="//; s/"$//')
 setting() { echo "$cnstr" | tr ';' '\n' | sed -n "s/^$1=//p"; }
