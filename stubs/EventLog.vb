@@ -16,7 +16,7 @@ Namespace System.Diagnostics
             strSource = source
         End Sub
 
-        Public Shared ReadOnly Property Folder As String
+        Private Shared ReadOnly Property Folder As String
             Get
                 Dim strDir As String = Environment.GetEnvironmentVariable("LORDETRA_EVENTLOG_DIR")
                 If String.IsNullOrEmpty(strDir) Then strDir = Path.Combine(Path.GetTempPath(), "lordetra-eventlog")
@@ -25,7 +25,7 @@ Namespace System.Diagnostics
             End Get
         End Property
 
-        Public Shared Function LogFile(ByVal logName As String) As String
+        Private Shared Function LogFile(ByVal logName As String) As String
             Return Path.Combine(Folder, logName & ".log")
         End Function
 
