@@ -63,9 +63,10 @@ Public Class UnAuthorizedTests
     End Function
 
     <Fact>
-    Public Sub TransactionsAreInsertedCheckedAndApproved()
+    Public Sub TransactionsAreInsertedCheckedAndApprovedThroughTwoLevels()
         Dim mc As New Maker
         Dim scr = NewKey("S")
+        Scalar("INSERT INTO SAM_ApprvLvl (ScrID, ApprvLvls) VALUES (@p0, 2)", scr)
         Assert.Equal("-1", mc.FnInsertUnauthTxn("u1", TxnRow(scr, "A1|A2", "maker"))(0))
         Assert.Equal(2L, CLng(Scalar("SELECT COUNT(*) FROM SAM_UnAuthTxn WHERE ScrID = @p0", scr)))
         Dim pk = CStr(Scalar("SELECT MIN(PkID) FROM SAM_UnAuthTxn WHERE ScrID = @p0", scr))
@@ -75,10 +76,13 @@ Public Class UnAuthorizedTests
         Assert.Equal("-1", mc.FnChkApprvTXN("u1", TxnRow(scr, "A2", "maker"))(0))
         Assert.Equal("1", mc.Fn_SAM_sSelPenApprvLvl("u1", TxnRow(scr, "A1|A2", "maker"))(1))
         Assert.Equal("3", mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "maker"))(0))
-        Dim approved = mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "checker"))
+        Assert.Equal("4", mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "checker1"))(0))
+        Assert.Equal("5", mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "checker1"))(0))
+        Assert.Equal("2", mc.Fn_SAM_sSelPenApprvLvl("u1", TxnRow(scr, "A1|A2", "maker"))(1))
+        Dim approved = mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "checker2"))
         Assert.Equal("1", approved(0))
         Assert.Contains("<OprtnID>A2</OprtnID>", approved(1))
-        Assert.Equal("2", mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "checker"))(0))
+        Assert.Equal("2", mc.FnApproveTXN("u1", TxnRow(scr, "A1|A2", "checker2"))(0))
         Assert.Equal("0", mc.FnChkApprvTXN("u1", TxnRow(scr, "A2", "maker"))(0))
         Assert.Equal("0", mc.Fn_SAM_sSelPenApprvLvl("u1", TxnRow(scr, "A1", "maker"))(0))
         Assert.Equal("Nothing", mc.FnGETUnAuthTXN("u1", pk)(1))
