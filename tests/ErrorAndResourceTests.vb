@@ -57,11 +57,13 @@ Public Class ErrorAndResourceTests
         Assert.False(File.Exists(Path.Combine(dir, "TTErrors.xml")))
         handler.PropLogErrOpt = True
         handler.FuncWriteErrLog(11, "first", "trace")
-        handler.FuncWriteErrLog(13, "second", "trace")
+        handler.FuncWriteErrLog(13, "second <a> & b", "trace")
+        handler.FuncWriteErrLog(17, "third", "trace")
         Dim log = XDocument.Load(Path.Combine(dir, "TTErrors.xml")).Root
         Assert.Equal("first", log.Element("ErrorMsg1").Element("ErrDescription").Value)
         Assert.Equal("alice", log.Element("ErrorMsg1").Element("UserName").Value)
-        Assert.Contains("<ErrDescription>second</ErrDescription>", log.Element("ErrorMsg2").Value)
+        Assert.Equal("second <a> & b", log.Element("ErrorMsg2").Element("ErrDescription").Value)
+        Assert.Equal("17", log.Element("ErrorMsg3").Element("ErrNumber").Value)
     End Sub
 
     <Fact>

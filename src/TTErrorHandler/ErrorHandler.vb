@@ -135,9 +135,7 @@ Public Class ErrorHandler
 
                 nodeRoot = doc1.DocumentElement
                 node = doc1.CreateElement(NewErrMsgCount)
-                ' InnerText escapes these tags, so appended entries hold one text value rather
-                ' than the child elements written for the first record.
-                node.InnerText = "<ErrNumber>" & ErrNum & "</ErrNumber>" & vbCrLf & "<ErrDescription>" & ErrDesc & "</ErrDescription>" & vbCrLf & "<StackTrace>" & Trace & "</StackTrace>" & vbCrLf & "<UserName>" & p_strUserName & "</UserName>" & vbCrLf & "<AppName> " & p_strAppName & " </AppName>" & vbCrLf & "<Date>" & Now & "</Date>"
+                node.InnerXml = "<ErrNumber>" & ErrNum & "</ErrNumber>" & vbCrLf & "<ErrDescription>" & Security.SecurityElement.Escape(ErrDesc) & "</ErrDescription>" & vbCrLf & "<StackTrace>" & Security.SecurityElement.Escape(Trace) & "</StackTrace>" & vbCrLf & "<UserName>" & Security.SecurityElement.Escape(p_strUserName) & "</UserName>" & vbCrLf & "<AppName> " & Security.SecurityElement.Escape(p_strAppName) & " </AppName>" & vbCrLf & "<Date>" & Now & "</Date>"
 
                 'And add it to the end of the document
                 nodeRoot.InsertAfter(node, nodeRoot.LastChild)
