@@ -97,7 +97,7 @@ Public Class DraftHistoryTests
         Dim audit As New DAL_AuditTrial
         Dim user = NewKey("U")
         Assert.True(audit.InsertAudit("u1", "LOGIN", user, "SCR1", "2026-12-01 10:00", "View"))
-        audit.FnCallFrmUIInsertAudit("u1", "LOGIN", user, "SCR2", "2026-12-01", "Edit")
+        Assert.True(audit.FnCallFrmUIInsertAudit("u1", "LOGIN", user, "SCR2", "2026-12-01", "Edit"))
         Assert.Equal(2L, CLng(Scalar("SELECT COUNT(*) FROM SAM_AuditLog WHERE UserId = @p0", user)))
         Assert.StartsWith("2026-12-01  ", CStr(Scalar("SELECT OprnTime FROM SAM_AuditLog WHERE UserId = @p0 AND ResID = 'SCR2'", user)))
     End Sub
@@ -109,7 +109,7 @@ Public Class DraftHistoryTests
         Environment.SetEnvironmentVariable("LORDETRA_EVENTLOG_DIR", dir)
         File.WriteAllText(Path.Combine(dir, "sources.txt"), "RCBS=Application" & vbLf)
         Dim audit As New DAL_AuditTrial
-        audit.UpdateEventLog("LOGIN", "alice", "BR1", "", "Deposit", "Save")
+        Assert.True(audit.UpdateEventLog("LOGIN", "alice", "BR1", "", "Deposit", "Save"))
         audit.UpdateEventLog("LOGOUT", "bob", "BR2", "", "Loans", "Close")
         Dim text = File.ReadAllText(Path.Combine(dir, "Audit Trial.log"))
         Assert.Contains("Access Type     :   LOGIN" & vbCrLf & "User Name       :   alice" & vbCrLf & "Branch Name     :   BR1", text)

@@ -84,6 +84,7 @@ Public Class DAL_AuditTrial
             eventView.WriteEntry(StrEventMsg)
 
             eventView.Close()
+            Return True
 
         Catch ex As Exception
 
@@ -100,7 +101,7 @@ Public Class DAL_AuditTrial
         Try
             ' Two spaces and the time of day follow OprnDate, e.g. "X" becomes "X
             ' 14:05:09.1234567".
-            Me.InsertAudit(StrUniqueid, AccessType, UserId, ResId, OprnDate + "  " + Now.TimeOfDay.ToString(), Oprn)
+            Return Me.InsertAudit(StrUniqueid, AccessType, UserId, ResId, OprnDate + "  " + Now.TimeOfDay.ToString(), Oprn)
         Catch ex As Exception
             Throw
         End Try
