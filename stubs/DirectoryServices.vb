@@ -139,8 +139,12 @@ Namespace System.DirectoryServices
             Return New DirectoryEntry(parent.Path & "/" & name)
         End Function
 
+        ''' <summary>Removes the entry, and its Path from every group's members.</summary>
         Public Sub Remove(ByVal entry As DirectoryEntry)
             DirectoryEntry.Store.Remove(entry.Path)
+            For Each node As DirectoryNode In DirectoryEntry.Store.Values
+                node.Members.RemoveAll(Function(member) String.Equals(member, entry.Path, StringComparison.OrdinalIgnoreCase))
+            Next
         End Sub
     End Class
 

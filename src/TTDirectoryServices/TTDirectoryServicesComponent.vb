@@ -23,12 +23,14 @@ Public Class TTDirectoryServicesComponent
         Dim de As DirectoryEntry
         Dim GrpName As String
         Dim newUser As DirectoryEntry
+        Dim GroupDir As DirectoryEntry
 
         Try
             de = New DirectoryEntry(ServerName)
             If GroupName <> "" Then
                 If FindGroup(ServerName, GroupName) = True Then
                     GrpName = GroupName
+                    GroupDir = de.Children.Find(GroupName, "group")
                 Else
                     GrpName = "user"
                 End If
@@ -36,13 +38,13 @@ Public Class TTDirectoryServicesComponent
                 GrpName = "user"
             End If
 
-            ' When a Password is given, the entry class is always "user" and the password is set
-            ' before CommitChanges. Without one, GrpName is passed as the class.
+            ' The entry class is always "user". When a Password is given, it is set before
+            ' CommitChanges. A found group gets the new user as a member.
             If Password <> "" Then
                 newUser = de.Children.Add(UserName, "user")
                 newUser.Invoke("SetPassword", New Object() {Password})
             ElseIf Password = "" Then
-                newUser = de.Children.Add(UserName, GrpName)
+                newUser = de.Children.Add(UserName, "user")
             End If
 
             ' fullname and Description are written even when they are left at their empty
@@ -50,6 +52,10 @@ Public Class TTDirectoryServicesComponent
             newUser.Invoke("Put", New Object() {"fullname", FullName})
             newUser.Invoke("Put", New Object() {"Description", Description})
             newUser.CommitChanges()
+            If Not IsNothing(GroupDir) Then
+                GroupDir.Invoke("Add", New Object() {newUser.Path.ToString()})
+                GroupDir.CommitChanges()
+            End If
 
             CreateUser = True
 
@@ -111,6 +117,7 @@ Public Class TTDirectoryServicesComponent
                     UserDir.Invoke("SetPassword", New Object() {Password})
                 End If
                 UserDir.CommitChanges()
+                ModifyUser = True
             End If
         Catch ex As Exception
             Err.Raise(Err.Number)
@@ -184,9 +191,8 @@ Public Class TTDirectoryServicesComponent
                     ' UserName is escaped so filter characters in it cannot change the query.
                     search.Filter = "(SAMAccountName=" & EscapeLdapFilterValue(UserName) & ")"
                     result = search.FindOne()
-                    ' True is set as soon as FindOne returns, so this branch only reports that the
-                    ' bind and search did not throw.
-                    FindUser = True
+                    ' Once the bind and search succeed, the result is that of the membership check.
+                    FindUser = FindUser(ServerName, UserName, , GroupName)
                 Else
                     group = de.Children.Find(GroupName)
                     badResult = group.Invoke("members", Nothing)
