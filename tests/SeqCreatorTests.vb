@@ -29,12 +29,15 @@ Public Class SeqCreatorTests
         Dim seq = NewSeq()
         Dim p = NewKey()
         seq.InitializeSeqProperties(p, 1S, 1S, 0S, "", "", "2026")
-        Dim stale = seq.GetNextValue(p)
+        seq.InitializeSeqProperties(p, 500S, 1S, 0S, "", "", "2026", "", "BR1")
         seq.SetNextValue(seq.GetNextValue(p), p)
-        Dim result = seq.SetNextValue(stale, p)
+        Dim stale = seq.GetNextValue(p, "BR1")
+        seq.SetNextValue(seq.GetNextValue(p, "BR1"), p, "BR1")
+        Dim result = seq.SetNextValue(stale, p, "BR1")
         Assert.Equal("1", CStr(result("Changed")))
-        Assert.Equal("2", CStr(result("Value")))
-        Assert.Equal("2", CStr(seq.GetCurrentValue(p)("Value")))
+        Assert.Equal("501", CStr(result("Value")))
+        Assert.Equal("501", CStr(seq.GetCurrentValue(p, "BR1")("Value")))
+        Assert.Equal("1", CStr(seq.GetCurrentValue(p)("Value")))
     End Sub
 
     <Fact>

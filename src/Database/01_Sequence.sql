@@ -46,9 +46,9 @@ BEGIN
   WHERE s.Purpose = Purpose;
 END //
 
-CREATE OR REPLACE PROCEDURE SeqInit_SetNextVal(IN NVal INT, IN Purpose VARCHAR(50))
+CREATE OR REPLACE PROCEDURE SeqInit_SetNextVal(IN NVal INT, IN Purpose VARCHAR(50), IN Location VARCHAR(50))
 BEGIN
-  UPDATE SeqCreator s SET s.CurrentVal = NVal WHERE s.Purpose = Purpose;
+  UPDATE SeqCreator s SET s.CurrentVal = NVal WHERE s.Purpose = Purpose AND s.Location = IFNULL(Location, '');
 END //
 
 CREATE OR REPLACE PROCEDURE SeqInit_SetNextVal_FRW(IN NVal INT, IN Purpose VARCHAR(50), IN Location VARCHAR(50))

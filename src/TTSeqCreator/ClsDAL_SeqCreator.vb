@@ -597,10 +597,11 @@ Namespace TTSeqCreator
                 If objValue("value") = colResult("value") Then
                     If objValue("ErrMsg") = "" Then
                         result = colResult("ClientVal")
-                        ' The number comes first and the purpose second, as SeqInit_SetNextVal
-                        ' expects. No branch is sent.
+                        ' The number, the purpose and the location, in the order SeqInit_SetNextVal
+                        ' expects.
                         colparam.Add(result)
                         colparam.Add(strPurpose)
+                        colparam.Add(StrLocation)
                         If P_strType = 0 Then
                             cnSQL = New SqlConnection
                             objDB.FuncOpenConnection(P_cnStr, cnSQL)
@@ -619,6 +620,7 @@ Namespace TTSeqCreator
                     result = colResult(2)
                     colparam.Add(result)
                     colparam.Add(strPurpose)
+                    colparam.Add(StrLocation)
 
                     If P_strType = 0 Then
                         cnSQL = New SqlConnection
