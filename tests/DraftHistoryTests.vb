@@ -76,6 +76,8 @@ Public Class DraftHistoryTests
         Dim signature = NewSignature()
         Dim cust = NewKey("C")
         Dim bytes As Byte() = {1, 2, 3, 255}
+        signature.propStorageType = "1"
+        Assert.Equal("1", signature.propStorageType)
         For Each dbType In {Sig.udtDBType.SQL, Sig.udtDBType.OLE}
             Assert.True(signature.SendSignature(Sig.udtStorageType.Database, cust, dbType.ToString(), dbType, bytes))
             Dim ds = signature.getSignature(Sig.udtStorageType.Database, cust, dbType.ToString(), dbType)

@@ -101,10 +101,10 @@ Public Class TTSignature
 
     Public Property propStorageType() As String
         Get
-            propCnnString = P_cnStr
+            Return P_StorageType
         End Get
         Set(ByVal value As String)
-            P_cnStr = value
+            P_StorageType = value
         End Set
     End Property
 
