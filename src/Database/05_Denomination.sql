@@ -32,10 +32,6 @@ CREATE TABLE IF NOT EXISTS CSH_VaultDenom LIKE CSH_AccDenom;
 
 DELIMITER //
 
--- Item i of a list of values separated by single spaces, as ExtractValue gives them.
-CREATE OR REPLACE FUNCTION CSH_fNth(p_List TEXT, p_I INT) RETURNS TEXT DETERMINISTIC
-  RETURN SUBSTRING_INDEX(SUBSTRING_INDEX(p_List, ' ', p_I), ' ', -1) //
-
 CREATE OR REPLACE PROCEDURE CSH_sSelDenomXml(IN p_Purpose VARCHAR(20), IN p_TxID BIGINT, IN p_OprBrID VARCHAR(50), IN p_BusnDt DATE)
 BEGIN
   SELECT Denom_Fk, RecdCnt, IssdCnt, RecdAmt, IssdAmt, TotValue, CyID FROM CSH_AccDenom
@@ -53,20 +49,22 @@ BEGIN
   DELETE FROM CSH_AccDenom WHERE Purpose = p_Purpose AND TxnID = p_TxID AND OprBrID = p_OprBrID AND BusnDt = p_BusnDt;
 END //
 
--- The grid XML as rows of CSH_tDenom, one per AccDenomD element, in the column order of the
--- denomination tables; the keys are the same on every element.
+-- The grid XML as rows of CSH_tDenom, one per AccDenomD element, each from its own element's
+-- attributes (a left-out attribute is NULL); the keys are the same on every element.
 CREATE OR REPLACE PROCEDURE CSH_sParseDenomXml(IN p_TxnXML LONGTEXT)
 BEGIN
-  CREATE OR REPLACE TEMPORARY TABLE CSH_tDenom AS
-  WITH RECURSIVE seq(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM seq WHERE i < ExtractValue(p_TxnXML, 'count(//AccDenomD)'))
-  SELECT ExtractValue(p_TxnXML, '//AccDenomD[1]/@Purp') AS Purpose, ExtractValue(p_TxnXML, '//AccDenomD[1]/@TxnID') AS TxnID,
-         ExtractValue(p_TxnXML, '//AccDenomD[1]/@OprBrID') AS OprBrID, ExtractValue(p_TxnXML, '//AccDenomD[1]/@BusnDt') AS BusnDt,
-         CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@Denom_Fk'), i) AS Denom_Fk, CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@RecdCnt'), i) AS RecdCnt,
-         CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@IssdCnt'), i) AS IssdCnt, CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@RecdAmt'), i) AS RecdAmt,
-         CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@IssdAmt'), i) AS IssdAmt, CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@TotValue'), i) AS TotValue,
-         CSH_fNth(ExtractValue(p_TxnXML, '//AccDenomD/@CyID'), i) AS CyID,
-         ExtractValue(p_TxnXML, '//AccDenomD[1]/@CrtdBy') AS CrtdBy, ExtractValue(p_TxnXML, '//AccDenomD[1]/@CrtdDt') AS CrtdDt
-  FROM seq;
+  DECLARE i INT DEFAULT 1;
+  CREATE OR REPLACE TEMPORARY TABLE CSH_tDenom LIKE CSH_AccDenom;
+  WHILE i <= ExtractValue(p_TxnXML, 'count(//AccDenomD)') DO
+    INSERT INTO CSH_tDenom VALUES (ExtractValue(p_TxnXML, '//AccDenomD[1]/@Purp'), ExtractValue(p_TxnXML, '//AccDenomD[1]/@TxnID'),
+      ExtractValue(p_TxnXML, '//AccDenomD[1]/@OprBrID'), ExtractValue(p_TxnXML, '//AccDenomD[1]/@BusnDt'),
+      NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@Denom_Fk'), ''), NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@RecdCnt'), ''),
+      NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@IssdCnt'), ''), NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@RecdAmt'), ''),
+      NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@IssdAmt'), ''), NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@TotValue'), ''),
+      NULLIF(ExtractValue(p_TxnXML, '//AccDenomD[$i]/@CyID'), ''),
+      ExtractValue(p_TxnXML, '//AccDenomD[1]/@CrtdBy'), ExtractValue(p_TxnXML, '//AccDenomD[1]/@CrtdDt'));
+    SET i = i + 1;
+  END WHILE;
 END //
 
 CREATE OR REPLACE PROCEDURE CSH_sInsDenomDet(IN p_TxnXML LONGTEXT)

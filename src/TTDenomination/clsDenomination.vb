@@ -117,10 +117,9 @@ Public Class clsDenomination
                 .Add(BusnDt)
             End With
 
-            DSObj = objTdll.FnXMLToDS(XMLstring, "")
-
             With objTxn
                 If XMLstring <> "" Then
+                    DSObj = objTdll.FnXMLToDS(XMLstring, "")
                     ' The delete runs with the same four keys before the insert, and only when XML
                     ' was given. It uses its own connection mode, not the insert's transaction.
                     .FuncExecuteSP(strUnqID, "CSH_sDelDenomDet", colPmName, colPValueD, DAComCon.UdtCnnType.NoTransaction)
@@ -299,11 +298,10 @@ Public Class clsDenomination
                 .Add(BusnDt)
             End With
 
-            DSObj = objTdll.FnXMLToDS(XMLstring, "")
-
             With objTxn
                 ' Unlike FnInsDenomDet, no delete runs before this insert.
                 If XMLstring <> "" Then
+                    DSObj = objTdll.FnXMLToDS(XMLstring, "")
                     colPmName = New Collection()
                     colParam = New Collection()
                     colPmName.Add("@p_TxnXML")
