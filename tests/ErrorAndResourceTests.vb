@@ -87,6 +87,7 @@ Public Class ErrorAndResourceTests
     Public Sub FnGetMsgFillsTheMessageWithCaptions()
         Dim msg As New clsXMLMessage
         Assert.Equal("Customer Name is required", msg.FnGetMsg("1001", "en-US", "CustName", "Table", Captions))
+        Assert.Equal("Amount must be greater than Customer Name", msg.FnGetMsg("1002", "en-US", "Amount|CustName", "Table", Captions))
         Assert.Equal("The record was saved.", msg.FnGetMsg("1003", "en-US"))
     End Sub
 End Class

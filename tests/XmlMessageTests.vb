@@ -75,8 +75,9 @@ Public Class XmlMessageTests
         xml = msg.FuncAppendMessage(xml, "E2", "ERROR", "9")
         Assert.Equal("<ERRMSG><ERROR><ID>E1</ID><CTRLID>txtName</CTRLID><MSGVALUE /><ID>E2</ID><CTRLID /><MSGVALUE>9</MSGVALUE></ERROR></ERRMSG>", xml)
         Dim file = Path.Combine(Path.GetTempPath(), NewKey("msg") & ".xml")
-        IO.File.WriteAllText(file, "<MESSAGES><E1><TEXT>Name is required</TEXT></E1><E2><TEXT>Amount is too large</TEXT></E2></MESSAGES>")
-        Assert.Equal("ERROR" & vbCrLf & "    - Name is required" & vbCrLf & "    - Amount is too large" & vbCrLf,
+        xml = msg.FuncAppendMessage(xml, "E3", "ERROR")
+        IO.File.WriteAllText(file, "<MESSAGES><E1><TEXT>Name is required</TEXT></E1><E2><TEXT>Amount is too large</TEXT></E2><E3><TEXT>Account is closed</TEXT></E3></MESSAGES>")
+        Assert.Equal("ERROR" & vbCrLf & "    - Name is required" & vbCrLf & "    - Amount is too large" & vbCrLf & "    - Account is closed" & vbCrLf,
                      msg.FuncGenMessage("<XMLMSG>" & xml & "</XMLMSG>", file))
     End Sub
 
@@ -93,6 +94,6 @@ Public Class XmlMessageTests
         Dim captions = "<DETAIL><Table><PageCtlName>Code</PageCtlName><PageCtlCaption>Branch Code</PageCtlCaption></Table></DETAIL>"
         Assert.Equal("Branch Code", clsXMLMessage.FnReadCaption(captions, "Table", "Code"))
         Assert.Equal("Branch Code is required", clsXMLMessage.FnAssgnMsgParam("Branch Code", "| is required"))
-        Assert.Equal("From  A  to  B", clsXMLMessage.FnAssgnMsgParam("A|B", "From | to |"))
+        Assert.Equal("From A to B", clsXMLMessage.FnAssgnMsgParam("A|B", "From|to|"))
     End Sub
 End Class

@@ -502,9 +502,8 @@ Namespace TTXMLMessage
                         For j = 0 To IDNodes.Count - 1
                             Ctltext = CtlNodes.Item(j).InnerText
                             IDtext = IDNodes.Item(j).InnerText
-                            ' The type name alternates: it is shown for the 1st, 3rd and 5th ID of
-                            ' a group and blank for the 2nd and 4th.
-                            If StrMsgType = "" Then
+                            ' The type name heads the first ID of a group only.
+                            If j = 0 Then
                                 StrMsgType = IDNodes.Item(j).ParentNode.Name
                             Else
                                 StrMsgType = ""
