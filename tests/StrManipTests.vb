@@ -6,6 +6,10 @@ Public Class StrManipTests
     <Fact>
     Public Sub BinaryConversionAndRotation()
         Assert.Equal("1010", sm.DecToBinary(10))
+        ' Run apart, so that a loop that never ends fails the test instead of hanging the run.
+        Dim zero = Threading.Tasks.Task.Run(Function() sm.DecToBinary(0))
+        Assert.True(zero.Wait(10000))
+        Assert.Equal("0", zero.Result)
         Assert.Equal(10, sm.BinaryToDec("1010"))
         Assert.Equal("1101", sm.RShift("1011"))
         Assert.Equal("0111", sm.LShift("1011"))

@@ -31,7 +31,7 @@ Namespace TTDeveloper
             Dim strbinary As String
             Dim strphr As String
             Try
-                Do Until innumber = 1
+                Do Until innumber <= 1
                     strbinary = Trim(strbinary) + Trim(Str(innumber Mod 2))
                     innumber = Int(innumber / 2)
                 Loop
