@@ -17,6 +17,8 @@ Public Class DenominationTests
         Dim got = denom.FnGetDenomXml("u1", purp, "42", "BR1", "2026-12-01")
         Assert.Equal("-1", got(0))
         Assert.Equal(OneRow, got(1))
+        Assert.ThrowsAny(Of Exception)(Function() denom.FnInsDenomDet("u1", OneRow.Replace("Denom_Fk='1' ", ""), "42", purp, "maker", "2026-12-01 10:30:00", "BR1", "2026-12-01"))
+        Assert.Equal(OneRow, denom.FnGetDenomXml("u1", purp, "42", "BR1", "2026-12-01")(1))
         denom.FnInsDenomDet("u1", TwoRows, "42", purp, "maker", "2026-12-01 11:00:00", "BR1", "2026-12-01")
         Assert.Equal(TwoRowsRead, denom.FnGetDenomXml("u1", purp, "42", "BR1", "2026-12-01")(1))
         Assert.Equal("0", denom.FnInsDenomDet("u1", "", "43", purp, "maker", "2026-12-01 11:00:00", "BR1", "2026-12-01")(0))

@@ -121,15 +121,18 @@ Public Class clsDenomination
                 If XMLstring <> "" Then
                     DSObj = objTdll.FnXMLToDS(XMLstring, "")
                     ' The delete runs with the same four keys before the insert, and only when XML
-                    ' was given. It uses its own connection mode, not the insert's transaction.
-                    .FuncExecuteSP(strUnqID, "CSH_sDelDenomDet", colPmName, colPValueD, DAComCon.UdtCnnType.NoTransaction)
-                    ' Rebuilt because the insert takes the single @p_TxnXML parameter, not the
-                    ' four keys.
-                    colPmName = New Collection()
-                    colParam = New Collection()
-                    colPmName.Add("@p_TxnXML")
-                    colParam.Add(FnAddToDS(TxnID, Purpose, CrtdBy, CrtdDt, OprBrID, BusnDt, DSObj))
-                    intResult = .FuncExecuteSP(strUnqID, "CSH_sInsDenomDet", colPmName, colParam, DAComCon.UdtCnnType.BeginTransaction)
+                    ' was given. Both run in one transaction, so a failed insert keeps the old rows.
+                    Using scope As New Transactions.TransactionScope
+                        .FuncExecuteSP(strUnqID, "CSH_sDelDenomDet", colPmName, colPValueD, DAComCon.UdtCnnType.NoTransaction)
+                        ' Rebuilt because the insert takes the single @p_TxnXML parameter, not the
+                        ' four keys.
+                        colPmName = New Collection()
+                        colParam = New Collection()
+                        colPmName.Add("@p_TxnXML")
+                        colParam.Add(FnAddToDS(TxnID, Purpose, CrtdBy, CrtdDt, OprBrID, BusnDt, DSObj))
+                        intResult = .FuncExecuteSP(strUnqID, "CSH_sInsDenomDet", colPmName, colParam, DAComCon.UdtCnnType.BeginTransaction)
+                        scope.Complete()
+                    End Using
                 End If
             End With
             ' An empty XMLstring skips both procedures and leaves intResult at 0, so the flag is
