@@ -27,10 +27,9 @@ Public Class ErrorAndResourceTests
         Describe(custom, divide)
         Assert.Equal("A value was divided by zero.", custom.strErrMsg)
         Assert.Equal("Error", custom.strErrType)
-        Dim unknown As New ErrorHandler
-        Describe(unknown, Sub() Err.Raise(60000, , "no entry"))
-        Assert.Equal("no entry", unknown.strErrMsg)
-        Assert.Equal("", unknown.strErrType)
+        Describe(custom, Sub() Err.Raise(60000, , "no entry"))
+        Assert.Equal("no entry", custom.strErrMsg)
+        Assert.Equal("", custom.strErrType)
     End Sub
 
     <Fact>

@@ -99,10 +99,8 @@ Public Class ErrorHandler
                 'If Error remains unknown for the resource file. 
                 ' .NET itself raises custom error
                 'and goes ahead with this 
-                If strErrMsg = "" Then
-                    strErrMsg = Excep.Message
-                    strErrType = ""
-                End If
+                strErrMsg = Excep.Message
+                strErrType = ""
             End If
         End If
     End Function
