@@ -28,7 +28,7 @@ Public Class SeqCreatorTests
     Public Sub SetNextValueGivesTheFreshValueWhenTheCallersIsTaken()
         Dim seq = NewSeq()
         Dim p = NewKey()
-        seq.InitializeSeqProperties(p, 1S, 1S, 0S, "", "", "2026")
+        seq.InitializeSeqProperties(p, 1S, 1S, 0S, "", "", "2026", "", "", 40000)
         seq.InitializeSeqProperties(p, 500S, 1S, 0S, "", "", "2026", "", "BR1")
         seq.SetNextValue(seq.GetNextValue(p), p)
         Dim stale = seq.GetNextValue(p, "BR1")
@@ -37,7 +37,7 @@ Public Class SeqCreatorTests
         Assert.Equal("1", CStr(result("Changed")))
         Assert.Equal("501", CStr(result("Value")))
         Assert.Equal("501", CStr(seq.GetCurrentValue(p, "BR1")("Value")))
-        Assert.Equal("1", CStr(seq.GetCurrentValue(p)("Value")))
+        Assert.Equal("40001", CStr(seq.GetCurrentValue(p)("Value")))
     End Sub
 
     <Fact>
@@ -51,10 +51,13 @@ Public Class SeqCreatorTests
         Assert.Equal("B", CStr(props(0)("Prefix")))
         Assert.Equal(10, CInt(props(0)("Maximum")))
         Assert.Equal("B10", CStr(seq.GetNextValue(p)("Value")))
-        seq.SetNextValue(seq.GetNextValue(p), p)
+        Dim taken = seq.GetNextValue(p)
+        seq.SetNextValue(taken, p)
         Dim over = seq.GetNextValue(p)
         Assert.Equal("", CStr(over("Value")))
         Assert.Equal("Maximum Value Exceeded", CStr(over("ErrMsg")))
+        Assert.Equal("Maximum Value Exceeded", CStr(seq.SetNextValue(taken, p)("ErrMsg")))
+        Assert.Throws(Of MySqlConnector.MySqlException)(Function() seq.GetSeqProperties(p.PadRight(60, "x"c)))
     End Sub
 
     <Fact>

@@ -483,11 +483,11 @@ Namespace TTSeqCreator
 
                 If P_strType = 0 Then
                     cnSQL.Close()
-                    Me.drSqlRead.Close()
+                    Me.drSqlRead?.Close()
                     drSqlRead = Nothing
                 Else
                     cnOLE.Close()
-                    Me.droleRead.Close()
+                    Me.droleRead?.Close()
                     droleRead = Nothing
                 End If
                 colResult = Nothing
@@ -565,7 +565,8 @@ Namespace TTSeqCreator
         ''' computation, that number is stored and "Changed" = "0" is returned. Otherwise the fresh
         ''' number is stored and returned with "Changed" = "1", so the caller can show the number
         ''' actually used. On a match with a non-empty ErrMsg, nothing is stored and an empty
-        ''' collection is returned.
+        ''' collection is returned. When the fresh computation exceeds the maximum, nothing is
+        ''' stored and that result, with its "ErrMsg", is returned.
         ''' </summary>
         Public Function SetNextValue(ByRef objValue As Collection, ByRef strPurpose As String, Optional ByVal StrLocation As String = "") As Collection
 
@@ -580,9 +581,7 @@ Namespace TTSeqCreator
             '''''''''''''''''''''''''''''''''''
 
             Try
-                ' Short limits the stored number to 32767. A larger ClientVal makes the conversion
-                ' throw OverflowException.
-                Dim result As Short
+                Dim result As Integer
                 Dim colResult As New Collection
                 Dim colDisplay As New Collection
                 Dim int As Integer
@@ -615,8 +614,9 @@ Namespace TTSeqCreator
                         colDisplay.Add("0", "Value")
                     End If
                 Else
-                    ' Item 2 is ClientVal only when the maximum was not exceeded. Otherwise it is
-                    ' the message text and the conversion to Short throws.
+                    ' Item 2 is ClientVal only when the maximum was not exceeded. Otherwise the
+                    ' fresh result, with its empty Value and its ErrMsg, is returned unstored.
+                    If colResult("ErrMsg") <> "" Then Return colResult
                     result = colResult(2)
                     colparam.Add(result)
                     colparam.Add(strPurpose)
