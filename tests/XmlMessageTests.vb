@@ -46,7 +46,7 @@ Public Class XmlMessageTests
         Dim dsHdr As DataSet = Nothing
         msg.FuncGetXMLString(Message, dsHdr, colTable, strErr)
         Assert.Equal("S1", CStr(dsHdr.Tables("HEADER").Rows(0)("SCRID")))
-        Assert.Equal("One", CStr(colTable(0)("NAME2")))
+        Assert.Equal("1", CStr(colTable(0)("CODE1")))
         Assert.Equal(Errors, strErr)
     End Sub
 
