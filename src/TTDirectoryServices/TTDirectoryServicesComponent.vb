@@ -97,8 +97,9 @@ Public Class TTDirectoryServicesComponent
     End Function
 
     ''' <summary>
-    ''' Only a non-empty Password changes the entry. A missing UserName makes Find throw, and that
-    ''' error is raised again.
+    ''' Only a non-empty FullName, Description or Password changes the entry, and the user is added
+    ''' to each group of colGroupName. A missing UserName makes Find throw, and that error is raised
+    ''' again.
     ''' </summary>
     Public Function ModifyUser(ByVal ServerName As String, _
                                ByVal UserName As String, _
@@ -108,6 +109,8 @@ Public Class TTDirectoryServicesComponent
                                Optional ByVal colGroupName As Collection = Nothing) As Boolean
         Dim de As DirectoryEntry
         Dim UserDir As DirectoryEntry
+        Dim GroupDir As DirectoryEntry
+        Dim I As Integer
         Try
             de = New DirectoryEntry(ServerName)
 
@@ -116,7 +119,16 @@ Public Class TTDirectoryServicesComponent
                 If Password <> "" Then
                     UserDir.Invoke("SetPassword", New Object() {Password})
                 End If
+                If FullName <> "" Then UserDir.Invoke("Put", New Object() {"fullname", FullName})
+                If Description <> "" Then UserDir.Invoke("Put", New Object() {"Description", Description})
                 UserDir.CommitChanges()
+                If Not IsNothing(colGroupName) Then
+                    For I = 1 To colGroupName.Count
+                        GroupDir = de.Children.Find(CStr(colGroupName(I)), "group")
+                        GroupDir.Invoke("Add", New Object() {UserDir.Path.ToString()})
+                        GroupDir.CommitChanges()
+                    Next
+                End If
                 ModifyUser = True
             End If
         Catch ex As Exception
