@@ -78,11 +78,16 @@ Public Class DraftHistoryTests
         Dim bytes As Byte() = {1, 2, 3, 255}
         signature.propStorageType = "1"
         Assert.Equal("1", signature.propStorageType)
-        For Each dbType In {Sig.udtDBType.SQL, Sig.udtDBType.OLE}
+        Assert.False(signature.SendSignature(0, cust, "none", , bytes))
+        ' A pool of its own: once each call closes its connection, one session serves them all.
+        signature.propCnnString &= ";Application Name=signature"
+        Dim sessions = CLng(Scalar("SELECT COUNT(*) FROM information_schema.PROCESSLIST"))
+        For Each dbType In {Sig.udtDBType.OLE, Sig.udtDBType.SQL}
             Assert.True(signature.SendSignature(Sig.udtStorageType.Database, cust, dbType.ToString(), dbType, bytes))
             Dim ds = signature.getSignature(Sig.udtStorageType.Database, cust, dbType.ToString(), dbType)
             Assert.Equal(bytes, CType(ds.Tables(0).Rows(0)(0), Byte()))
         Next
+        Assert.Equal(sessions + 1, CLng(Scalar("SELECT COUNT(*) FROM information_schema.PROCESSLIST")))
     End Sub
 
     <Fact>

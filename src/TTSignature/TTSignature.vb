@@ -110,8 +110,8 @@ Public Class TTSignature
 
     ''' <summary>
     ''' Database storage calls INSERT_SIGNATURE with CustID, AccID and the bytes, in that order.
-    ''' File storage writes the bytes to FilePath. Any exception returns False instead of being
-    ''' raised.
+    ''' File storage writes the bytes to FilePath. True only once the bytes are stored; any exception
+    ''' returns False instead of being raised.
     ''' </summary>
     Public Function SendSignature(ByVal StorageType As udtStorageType, Optional ByVal CustID As String = "", _
                                   Optional ByVal AccID As String = "", Optional ByVal DBType As udtDBType = udtDBType.SQL, Optional ByVal File() As Byte = Nothing, Optional ByVal FilePath As String = "") As Boolean
@@ -130,6 +130,7 @@ Public Class TTSignature
                         cnSQL = New SqlClient.SqlConnection
                         If .FuncOpenConnection(P_cnStr, cnSQL) Then
                             .FuncExecuteSP(cnSQL, "INSERT_SIGNATURE", colParam, TTDataAccess.FRW.TTDataAccess.DataAccess.UdtCnnType.InsertCnn)
+                            SendSignature = True
                         End If
                     End With
                 ElseIf DBType = udtDBType.OLE Then
@@ -137,6 +138,7 @@ Public Class TTSignature
                         cnOLE = New OleDb.OleDbConnection
                         If .FuncOpenConnection(P_cnStr, cnOLE) Then
                             .FuncExecuteSP(cnOLE, "INSERT_SIGNATURE", colParam, TTDataAccess.FRW.TTDataAccess.DataAccess.UdtCnnType.InsertCnn)
+                            SendSignature = True
                         End If
                     End With
                 End If
@@ -150,14 +152,16 @@ Public Class TTSignature
                 ' becomes a False return.
                 fs.Write(File, 0, File.Length)
                 fs.Close()
+                SendSignature = True
 
             End If
 
-            Return True
+            Return SendSignature
         Catch ex As Exception
             Return False
         Finally
-            If P_strType = udtDBType.SQL Then
+            If fs IsNot Nothing Then fs.Close()
+            If DBType = udtDBType.SQL Then
                 If cnSQL IsNot Nothing Then cnSQL.Close()
                 cnSQL = Nothing
             Else
@@ -213,7 +217,7 @@ Public Class TTSignature
             Err.Raise(Err.Number)
             Exit Function
         Finally
-            If P_strType = udtDBType.SQL Then
+            If DBType = udtDBType.SQL Then
                 If cnSQL IsNot Nothing Then cnSQL.Close()
                 cnSQL = Nothing
             Else
