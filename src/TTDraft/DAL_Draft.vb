@@ -256,11 +256,10 @@ Public Class DAL_Draft
         Catch ex As Exception
             Throw
         Finally
-            ' Any type other than 0 closes cnOLE here.
             If P_strType = 0 Then
                 cnSQL.Close()
                 cnSQL = Nothing
-            Else
+            ElseIf P_strType = 1 Then
                 cnOLE.Close()
                 cnOLE = Nothing
             End If

@@ -107,6 +107,7 @@ Public Class TTUnAuthorized
     End Function
     Public Function FnApprove(ByVal StrUniqID As String, ByVal ScrID As String, ByVal MainVal As String, ByVal StrOprBrID As String, ByVal ApprvdBy As String, ByVal ApprvdDt As String) As String()
         Try
+            ReDim StrLclRet(2)
             Dim strRet As String
             dsobj = New DataSet
             colparamName = New Collection()
@@ -356,6 +357,7 @@ Public Class TTUnAuthorized
 #End Region
     Public Function FnApproveTXN(ByVal StrUniqID As String, ByVal StrVal As String) As String()
         Try
+            ReDim StrLclRet(2)
             Dim StrXmlstring, StrXml As String
             Dim strRet As String
             Dim i As Integer
@@ -563,6 +565,7 @@ Public Class TTUnAuthorized
                                        ByVal strMainVal As String, _
                                        ByVal StrOprBrID As String) As String()
         Try
+            ReDim StrLclRet(2)
             dsobj = New DataSet
             colparamName = New Collection()
             colparamName.Add("@p_MnuID")
