@@ -53,7 +53,7 @@ Public Class TTDirectoryServicesComponent
             newUser.Invoke("Put", New Object() {"Description", Description})
             newUser.CommitChanges()
             If Not IsNothing(GroupDir) Then
-                GroupDir.Invoke("Add", New Object() {newUser.Path.ToString()})
+                GroupDir.Invoke("Add", New Object() {newUser.Path})
                 GroupDir.CommitChanges()
             End If
 
@@ -125,7 +125,7 @@ Public Class TTDirectoryServicesComponent
                 If Not IsNothing(colGroupName) Then
                     For I = 1 To colGroupName.Count
                         GroupDir = de.Children.Find(CStr(colGroupName(I)), "group")
-                        GroupDir.Invoke("Add", New Object() {UserDir.Path.ToString()})
+                        GroupDir.Invoke("Add", New Object() {UserDir.Path})
                         GroupDir.CommitChanges()
                     Next
                 End If
@@ -341,7 +341,7 @@ Public Class TTDirectoryServicesComponent
                     ' call raises before CommitChanges and none of the members are saved.
                     For I = 1 To colUsersList.Count
                         newUser = de.Children.Find(CStr(colUsersList(I)))
-                        GroupDir.Invoke("Add", New Object() {newUser.Path.ToString()})
+                        GroupDir.Invoke("Add", New Object() {newUser.Path})
                     Next
                 End If
 
@@ -384,7 +384,7 @@ Public Class TTDirectoryServicesComponent
                         ' in the group are skipped.
                         If FindUser(ServerName, CStr(colUserList(I)), , GroupName) = True Then
                             newUser = de.Children.Find(CStr(colUserList(I)))
-                            GroupDir.Invoke("Remove", New Object() {newUser.Path.ToString()})
+                            GroupDir.Invoke("Remove", New Object() {newUser.Path})
                             DeleteGroupUser = True
                         Else
                             DeleteGroupUser = False

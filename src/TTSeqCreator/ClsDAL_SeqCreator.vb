@@ -182,7 +182,7 @@ Namespace TTSeqCreator
                             ' column order of SeqInit_GetCurrentValue. With no matching row the
                             ' collection stays empty and the first positional read throws.
                             For Me.lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                                colResult.Add((DSobj.Tables(0).Rows(0)(lngRows)))
+                                colResult.Add(DSobj.Tables(0).Rows(0)(lngRows))
                             Next
                         End If
                     End If
@@ -192,7 +192,7 @@ Namespace TTSeqCreator
                         Me.DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
                         If DSobj.Tables(0).Rows.Count > 0 Then
                             For Me.lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                                colResult.Add((DSobj.Tables(0).Rows(0)(lngRows)))
+                                colResult.Add(DSobj.Tables(0).Rows(0)(lngRows))
                             Next
                         End If
                     End If
@@ -228,20 +228,20 @@ Namespace TTSeqCreator
                 ' With maximum 100, a result of 100 passes and 101 gives "Maximum Value Exceeded"
                 ' with an empty Value.
                 If result <= IntMax Then
-                    ClientResult.Add((strPrefix & result & strSufix), "Value")
-                    ClientResult.Add((result), "ClientVal")
-                    ClientResult.Add(("").ToString, "ErrMsg")
+                    ClientResult.Add(strPrefix & result & strSufix, "Value")
+                    ClientResult.Add(result, "ClientVal")
+                    ClientResult.Add("", "ErrMsg")
                 ElseIf IntMax = 0 Then
-                    ClientResult.Add((strPrefix & result & strSufix), "Value")
-                    ClientResult.Add((result), "ClientVal")
-                    ClientResult.Add(("").ToString, "ErrMsg")
+                    ClientResult.Add(strPrefix & result & strSufix, "Value")
+                    ClientResult.Add(result, "ClientVal")
+                    ClientResult.Add("", "ErrMsg")
                 ElseIf result > IntMax Then
-                    ClientResult.Add(("").ToString, "Value")
-                    ClientResult.Add(("Maximum Value Exceeded").ToString, "ErrMsg")
+                    ClientResult.Add("", "Value")
+                    ClientResult.Add("Maximum Value Exceeded", "ErrMsg")
                 Else
                     ClientResult.Add(strPrefix & colResult(0).Item("currentval") & strSufix, "Value")
-                    ClientResult.Add((result), "ClientVal")
-                    ClientResult.Add(("").ToString, "ErrMsg")
+                    ClientResult.Add(result, "ClientVal")
+                    ClientResult.Add("", "ErrMsg")
                 End If
                 Return ClientResult
             Catch Ex As Exception
@@ -280,7 +280,7 @@ Namespace TTSeqCreator
                         Me.DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
                         If DSobj.Tables(0).Rows.Count > 0 Then
                             For Me.lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                                colResult.Add((DSobj.Tables(0).Rows(0)(lngRows)))
+                                colResult.Add(DSobj.Tables(0).Rows(0)(lngRows))
                             Next
                         End If
                     End If
@@ -290,7 +290,7 @@ Namespace TTSeqCreator
                         Me.DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
                         If DSobj.Tables(0).Rows.Count > 0 Then
                             For Me.lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                                colResult.Add((DSobj.Tables(0).Rows(0)(lngRows)))
+                                colResult.Add(DSobj.Tables(0).Rows(0)(lngRows))
                             Next
                         End If
                     End If
@@ -311,19 +311,19 @@ Namespace TTSeqCreator
 
                 If result <= IntMax Then
                     ClientResult.Add((strPrefixVal & result & strsuffixVal), "Value")
-                    ClientResult.Add((result), "ClientVal")
-                    ClientResult.Add(("").ToString, "ErrMsg")
+                    ClientResult.Add(result, "ClientVal")
+                    ClientResult.Add("", "ErrMsg")
                 ElseIf IntMax = 0 Then
                     ClientResult.Add((strPrefixVal & result & strsuffixVal), "Value")
-                    ClientResult.Add((result), "ClientVal")
-                    ClientResult.Add(("").ToString, "ErrMsg")
+                    ClientResult.Add(result, "ClientVal")
+                    ClientResult.Add("", "ErrMsg")
                 ElseIf result > IntMax Then
-                    ClientResult.Add(("").ToString, "Value")
-                    ClientResult.Add(("Maximum Value Exceeded").ToString, "ErrMsg")
+                    ClientResult.Add("", "Value")
+                    ClientResult.Add("Maximum Value Exceeded", "ErrMsg")
                 Else
                     ClientResult.Add(strPrefixVal & colResult(0).Item("currentval") & strsuffixVal, "Value")
-                    ClientResult.Add((result), "ClientVal")
-                    ClientResult.Add(("").ToString, "ErrMsg")
+                    ClientResult.Add(result, "ClientVal")
+                    ClientResult.Add("", "ErrMsg")
                 End If
 
                 Return ClientResult
@@ -378,7 +378,7 @@ Namespace TTSeqCreator
 
                     cnSQL = New SqlConnection
                     objDB.FuncOpenConnection(P_cnStr, cnSQL)
-                    If (objDB.FuncExecuteSP(cnSQL, "SeqInit_Initialize", colparam, objDB.UdtCnnType.EXECUTE_SCALAR)) = -1 Then
+                    If objDB.FuncExecuteSP(cnSQL, "SeqInit_Initialize", colparam, objDB.UdtCnnType.EXECUTE_SCALAR) = -1 Then
                         Return 1
                     Else : Return 0
                     End If
@@ -387,7 +387,7 @@ Namespace TTSeqCreator
 
                     cnOLE = New OleDbConnection
                     objDB.FuncOpenConnection(P_cnStr, cnOLE)
-                    If (objDB.FuncExecuteSP(cnOLE, "SeqInit_Initialize", colparam, objDB.UdtCnnType.EXECUTE_SCALAR)) = -1 Then
+                    If objDB.FuncExecuteSP(cnOLE, "SeqInit_Initialize", colparam, objDB.UdtCnnType.EXECUTE_SCALAR) = -1 Then
                         Return 1
                     Else : Return 0
                     End If
@@ -526,7 +526,7 @@ Namespace TTSeqCreator
 
                     cnSQL = New SqlConnection
                     objDB.FuncOpenConnection(P_cnStr, cnSQL)
-                    If (objDB.FuncExecuteSP(cnSQL, "SeqInit_Update", colparam, objDB.UdtCnnType.EXECUTE_NON_QUERY)) = -1 Then
+                    If objDB.FuncExecuteSP(cnSQL, "SeqInit_Update", colparam, objDB.UdtCnnType.EXECUTE_NON_QUERY) = -1 Then
                         Return 1
                     Else : Return 0
                     End If
@@ -535,7 +535,7 @@ Namespace TTSeqCreator
 
                     cnOLE = New OleDbConnection
                     objDB.FuncOpenConnection(P_cnStr, cnOLE)
-                    If (objDB.FuncExecuteSP(cnOLE, "SeqInit_Update", colparam, objDB.UdtCnnType.EXECUTE_NON_QUERY)) = -1 Then
+                    If objDB.FuncExecuteSP(cnOLE, "SeqInit_Update", colparam, objDB.UdtCnnType.EXECUTE_NON_QUERY) = -1 Then
                         Return 1
                     Else : Return 0
                     End If
@@ -632,7 +632,7 @@ Namespace TTSeqCreator
                         objDB.FuncExecuteSP(cnOLE, "SeqInit_SetNextVal", colparam, objDB.UdtCnnType.EXECUTE_NON_QUERY)
                     End If
 
-                    colDisplay.Add(("1"), "Changed")
+                    colDisplay.Add("1", "Changed")
                     colDisplay.Add(colResult("value"), "Value")
 
                 End If

@@ -80,7 +80,7 @@ Namespace TTSeqCreator
                     ' n-1 of the first row. The index numbers below depend on the column order the
                     ' procedure returns.
                     For lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                        CollSeqDetails.Add((DSobj.Tables(0).Rows(0).Item(lngRows)))
+                        CollSeqDetails.Add(DSobj.Tables(0).Rows(0).Item(lngRows))
                     Next
                 End If
 
@@ -173,7 +173,7 @@ Namespace TTSeqCreator
                 ' not left on the instance.
                 strPrefix = ""
                 strSufix = ""
-                Return (DSobj).GetXml
+                Return DSobj.GetXml
 
             Catch ex As Exception
                 Throw
@@ -213,7 +213,7 @@ Namespace TTSeqCreator
                 DSobj = objDB.FuncSPRtnDS(UniqueId, "SeqInit_GetCurrentValue", ColType, colparam)
                 If DSobj.Tables(0).Rows.Count > 0 Then
                     For lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                        CollSeqDetails.Add((DSobj.Tables(0).Rows(0).Item(lngRows)))
+                        CollSeqDetails.Add(DSobj.Tables(0).Rows(0).Item(lngRows))
                     Next
 
                 End If
@@ -274,7 +274,7 @@ Namespace TTSeqCreator
                 End If
                 strPrefix = ""
                 strSufix = ""
-                Return (DSobj).GetXml
+                Return DSobj.GetXml
 
             Catch ex As Exception
                 Throw
@@ -321,9 +321,9 @@ Namespace TTSeqCreator
                 ColType.Add("@FormatDigit")
 
 
-                ' The procedure's result is converted to Short, so a result that is not numeric or
-                ' is out of Int16 range raises an error.
-                Return (CType((objDB.FuncExecuteSP(UniqueId, "SeqInit_Initialize", ColType, colparam, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtCnnType.TTDefault)), Short))
+                ' The Short return type converts the procedure's result, so a result out of Int16
+                ' range raises an error.
+                Return objDB.FuncExecuteSP(UniqueId, "SeqInit_Initialize", ColType, colparam, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtCnnType.TTDefault)
 
 
             Catch ex As Exception
@@ -353,7 +353,7 @@ Namespace TTSeqCreator
                 colType.Add("@Purpose")
                 colType.Add("@Location")
 
-                Return (objDB.FuncSPRtnDS(UniqueId, "SeqInit_GetCurrentValue", colType, colPar).GetXml)
+                Return objDB.FuncSPRtnDS(UniqueId, "SeqInit_GetCurrentValue", colType, colPar).GetXml
 
             Catch ex As Exception
                 Throw
@@ -395,7 +395,7 @@ Namespace TTSeqCreator
 
                 ' Runs on the TTKnownTransactions connection type, while initialisation uses
                 ' TTDefault.
-                Return (CType(objDB.FuncExecuteSP(UniqueId, "SeqInit_Update", ColType, colparam, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtCnnType.TTKnownTransactions), Short))
+                Return objDB.FuncExecuteSP(UniqueId, "SeqInit_Update", ColType, colparam, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtCnnType.TTKnownTransactions)
 
             Catch ex As Exception
                 Throw
@@ -428,7 +428,7 @@ Namespace TTSeqCreator
 
                 DSobj = objDB.FuncSPRtnDS(UniqueId, "SeqInit_SetNextVal_FRW", ColType, colparam)
 
-                Return (DSobj).GetXml
+                Return DSobj.GetXml
 
             Catch ex As Exception
                 Throw

@@ -122,7 +122,7 @@ Public Class TTUnAuthorized
             colparam.Add(StrOprBrID)
             colparam.Add(ApprvdBy)
             colparam.Add(ApprvdDt)
-            dsobj = (objTxn.FuncSPRtnDS(StrUniqID, "SAM_sAPPROVE", colparamName, colparam))
+            dsobj = objTxn.FuncSPRtnDS(StrUniqID, "SAM_sAPPROVE", colparamName, colparam)
 
             strRet = dsobj.Tables(0).Rows(0)("MSG")
             If strRet = "1" Then
@@ -391,7 +391,7 @@ Public Class TTUnAuthorized
             colparam.Add(dsobj.Tables(0).Rows(0)("InsgrpID"))
             colparam.Add(dsobj.Tables(0).Rows(0)("CrtdBy"))
             colparam.Add(dsobj.Tables(0).Rows(0)("CrtdDt"))
-            dsobj = (objTxn.FuncSPRtnDS(StrUniqID, "SAM_sAPPROVETXN", colparamName, colparam))
+            dsobj = objTxn.FuncSPRtnDS(StrUniqID, "SAM_sAPPROVETXN", colparamName, colparam)
 
             strRet = dsobj.Tables(0).Rows(0)("MSG")
             If strRet = "1" Then
@@ -576,7 +576,7 @@ Public Class TTUnAuthorized
             colparam.Add(strMnuID)
             colparam.Add(strMainVal)
             colparam.Add(StrOprBrID)
-            dsobj = (objTxn.FuncSPRtnDS(strUniqueID, "SAM_sSelPenApprvLvlEnt", colparamName, colparam))
+            dsobj = objTxn.FuncSPRtnDS(strUniqueID, "SAM_sSelPenApprvLvlEnt", colparamName, colparam)
 
             If dsobj.Tables.Count <> 0 Then
                 If dsobj.Tables(0).Rows.Count <> 0 Then
