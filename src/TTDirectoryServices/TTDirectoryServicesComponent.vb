@@ -188,9 +188,9 @@ Public Class TTDirectoryServicesComponent
         Dim result As SearchResult
         Dim search As DirectorySearcher
         Dim group As DirectoryEntry
-        Dim badResult As Object
+        Dim members As Object
         Dim member As Object
-        Dim newGroup As DirectoryEntry
+        Dim memberEntry As DirectoryEntry
 
         Try
             de = New DirectoryEntry(ServerName)
@@ -207,14 +207,14 @@ Public Class TTDirectoryServicesComponent
                     FindUser = FindUser(ServerName, UserName, , GroupName)
                 Else
                     group = de.Children.Find(GroupName)
-                    badResult = group.Invoke("members", Nothing)
+                    members = group.Invoke("members", Nothing)
 
-                    For Each member In badResult
-                        newGroup = New DirectoryEntry(member)
+                    For Each member In members
+                        memberEntry = New DirectoryEntry(member)
 
                         ' Members are matched by their Name only. The loop stops at the first
                         ' match.
-                        If newGroup.Name = UserName Then
+                        If memberEntry.Name = UserName Then
                             FindUser = True
                             Exit For
                         Else
@@ -419,7 +419,7 @@ Public Class TTDirectoryServicesComponent
         Dim result As SearchResult
         Dim results As SearchResultCollection
         Dim dirEntry As DirectoryEntry
-        Dim sr1 As Object
+        Dim nameValue As Object
 
         Try
             de = New DirectoryEntry(ServerName)
@@ -454,8 +454,8 @@ Public Class TTDirectoryServicesComponent
                     For Each result In results
                         dirEntry = result.GetDirectoryEntry
                         ' Every value of the "name" property is added, not only the first.
-                        For Each sr1 In dirEntry.Properties("name")
-                            colUserList.Add(sr1.ToString)
+                        For Each nameValue In dirEntry.Properties("name")
+                            colUserList.Add(nameValue.ToString)
                         Next
                     Next
                 End If

@@ -120,19 +120,19 @@ Public Class ErrorHandler
                 ' fetched on load.
                 doc1.XmlResolver = Nothing
                 doc1.Load(Path.Combine(p_strAppPath, "TTErrors.xml"))
-                Dim x3 As XmlNode = doc1.SelectSingleNode("ErrorLog")
+                Dim nodeErrorLog As XmlNode = doc1.SelectSingleNode("ErrorLog")
                 ' Names continue from the child count. With 3 entries, the new node is
                 ' "ErrorMsg4".
-                Dim IntCount As Integer = x3.ChildNodes.Count + 1
+                Dim IntCount As Integer = nodeErrorLog.ChildNodes.Count + 1
 
-                Dim NewErrMsgCount As String = "ErrorMsg" & IntCount
+                Dim NewErrMsgName As String = "ErrorMsg" & IntCount
 
                 'Create your new Error Node
                 Dim nodeRoot As XmlNode
                 Dim node As XmlElement
 
                 nodeRoot = doc1.DocumentElement
-                node = doc1.CreateElement(NewErrMsgCount)
+                node = doc1.CreateElement(NewErrMsgName)
                 node.InnerXml = "<ErrNumber>" & ErrNum & "</ErrNumber>" & vbCrLf & "<ErrDescription>" & Security.SecurityElement.Escape(ErrDesc) & "</ErrDescription>" & vbCrLf & "<StackTrace>" & Security.SecurityElement.Escape(Trace) & "</StackTrace>" & vbCrLf & "<UserName>" & Security.SecurityElement.Escape(p_strUserName) & "</UserName>" & vbCrLf & "<AppName> " & Security.SecurityElement.Escape(p_strAppName) & " </AppName>" & vbCrLf & "<Date>" & Now & "</Date>"
 
                 'And add it to the end of the document

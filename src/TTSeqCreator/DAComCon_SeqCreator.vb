@@ -49,7 +49,7 @@ Namespace TTSeqCreator
             'Purpose    : Get the Next value based on initialisation 
             '**********************************************************************************************
             strUniqueId = UniqueId
-            Dim CurrentDt As Long
+            Dim NextVal As Long
             Dim i As Integer
             Dim colPar As New Collection
             Dim ColType As Collection
@@ -91,14 +91,14 @@ Namespace TTSeqCreator
                 ' When the third column is zero, the second column is used unchanged. Otherwise
                 ' the sixth column is added to the third: 41 and 1 give 42.
                 If CDbl(CollSeqDetails.Item(3)) = 0 Then
-                    CurrentDt = CollSeqDetails.Item(2)
+                    NextVal = CollSeqDetails.Item(2)
                 Else
-                    CurrentDt = CollSeqDetails.Item(3) + CollSeqDetails.Item(6)
+                    NextVal = CollSeqDetails.Item(3) + CollSeqDetails.Item(6)
 
                 End If
-                ' The eleventh column holds the padding width, and CurrentDt is narrowed to
+                ' The eleventh column holds the padding width, and NextVal is narrowed to
                 ' Integer for formatting.
-                MyValue = FnFormatValue(CollSeqDetails.Item(11), CurrentDt)
+                MyValue = FnFormatValue(CollSeqDetails.Item(11), NextVal)
 
                 ' A null maximum is treated as 0, which means no limit.
                 If IsDBNull(CollSeqDetails.Item(7)) Then
@@ -140,7 +140,7 @@ Namespace TTSeqCreator
                 ' of 100, a next value of 101 returns an empty Value and ClientVal and "Maximum
                 ' Value Exceeded". CInt raises an overflow error when the next value does not fit
                 ' in an Integer.
-                If (CInt(CurrentDt) <= IntMax) Then
+                If (CInt(NextVal) <= IntMax) Then
                     With DSobj.Tables(0).Rows(0)
                         ' Value carries the stored prefix and suffix, and ClientVal holds only the
                         ' padded number.
@@ -156,7 +156,7 @@ Namespace TTSeqCreator
                         .Item("ClientVal") = MyValue
                         .Item("ErrMsg") = ""
                     End With
-                ElseIf CInt(CurrentDt) > IntMax Then
+                ElseIf CInt(NextVal) > IntMax Then
                     With DSobj.Tables(0).Rows(0)
                         .Item("Value") = ""
                         .Item("ClientVal") = ""
@@ -188,7 +188,7 @@ Namespace TTSeqCreator
             'Purpose    : Get the Next value based on initialisation 
             '**********************************************************************************************
             strUniqueId = UniqueId
-            Dim CurrentDt As Long
+            Dim NextVal As Long
             Dim i As Integer
             Dim colPar As New Collection
             Dim ColType As Collection
@@ -219,12 +219,12 @@ Namespace TTSeqCreator
                 End If
 
                 If CDbl(CollSeqDetails.Item(3)) = 0 Then
-                    CurrentDt = CollSeqDetails.Item(2)
+                    NextVal = CollSeqDetails.Item(2)
                 Else
-                    CurrentDt = CollSeqDetails.Item(3) + CollSeqDetails.Item(6)
+                    NextVal = CollSeqDetails.Item(3) + CollSeqDetails.Item(6)
 
                 End If
-                MyValue = FnFormatValue(CollSeqDetails.Item(11), CurrentDt)
+                MyValue = FnFormatValue(CollSeqDetails.Item(11), NextVal)
 
                 If IsDBNull(CollSeqDetails.Item(7)) Then
                     IntMax = 0
@@ -247,7 +247,7 @@ Namespace TTSeqCreator
                 'Rows
                 dRow = DSobj.Tables(0).NewRow
                 DSobj.Tables(0).Rows.Add(dRow)
-                If (CInt(CurrentDt) <= IntMax) Then
+                If (CInt(NextVal) <= IntMax) Then
                     With DSobj.Tables(0).Rows(0)
                         .Item("Value") = strPrefix & MyValue & strSufix
                         .Item("ClientVal") = MyValue
@@ -259,7 +259,7 @@ Namespace TTSeqCreator
                         .Item("ClientVal") = MyValue
                         .Item("ErrMsg") = ""
                     End With
-                ElseIf CInt(CurrentDt) > IntMax Then
+                ElseIf CInt(NextVal) > IntMax Then
                     With DSobj.Tables(0).Rows(0)
                         .Item("Value") = ""
                         .Item("ClientVal") = ""
