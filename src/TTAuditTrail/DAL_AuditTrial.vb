@@ -30,8 +30,6 @@ Public Class DAL_AuditTrial
                                 ByVal Oprn As String) As Boolean
 
         Dim ColName As Collection
-        Dim iStatus As Integer
-        Dim strMsg As String
         Dim ColValues As Collection
         Try
             ColName = New Collection

@@ -181,8 +181,6 @@ Public Class clsDenomination
     End Function
 
     Public Function FnGetCyID(ByVal strUnqID As String) As String()
-        Dim coln As New Collection
-        Dim PValue As New Collection
         Dim DSet As New DataSet
         Dim cnt As Integer
         Dim CurrSTR As String = ""

@@ -29,15 +29,13 @@ Namespace TTDeveloper
         Dim BlnAllowedCul As Boolean = False
         Public Function DecToBinary(ByRef innumber As Integer) As String
             Dim strbinary As String
-            Dim strphr As String
             Try
                 Do Until innumber <= 1
                     strbinary = Trim(strbinary) + Trim(Str(innumber Mod 2))
                     innumber = Int(innumber / 2)
                 Loop
                 strbinary = Trim(strbinary) + Trim(Str(innumber))
-                strphr = StrReverse(strbinary)
-                strbinary = strphr
+                strbinary = StrReverse(strbinary)
                 DecToBinary = strbinary
             Catch ex As Exception
                 Throw

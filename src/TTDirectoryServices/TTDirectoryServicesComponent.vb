@@ -183,7 +183,6 @@ Public Class TTDirectoryServicesComponent
 
         Dim de As DirectoryEntry
         Dim User As DirectoryEntry
-        Dim GroupDir As DirectoryEntry
         Dim newUser As DirectoryEntry
         Dim result As SearchResult
         Dim search As DirectorySearcher
@@ -474,7 +473,6 @@ Public Class TTDirectoryServicesComponent
 
         Dim de As DirectoryEntry
         Dim colGroupList As Collection
-        Dim GroupDir As DirectoryEntry
         Dim search As DirectorySearcher
         Dim result As SearchResult
         Dim results As SearchResultCollection

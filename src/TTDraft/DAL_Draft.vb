@@ -228,7 +228,6 @@ Public Class DAL_Draft
     ''' </summary>
     Public Function FnDeleteDraft(ByVal ScreenId As String, ByVal fromTimeStamp As String, ByVal toTimeStamp As String) As Boolean
         Dim p_coldraft As Collection
-        Dim intRetValue As Integer
 
         Try
             p_coldraft = New Collection
@@ -271,7 +270,6 @@ Public Class DAL_Draft
     ''' convention as insert.
     ''' </summary>
     Public Function FnDeleteDraft(ByVal StrUnqID As String, ByVal PK_ID As String) As String()
-        Dim intRetValue As Integer
         Try
             colparam = New Collection
             colparamName = New Collection

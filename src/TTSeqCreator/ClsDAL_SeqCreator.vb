@@ -584,7 +584,6 @@ Namespace TTSeqCreator
                 Dim result As Integer
                 Dim colResult As New Collection
                 Dim colDisplay As New Collection
-                Dim int As Integer
 
 
                 ' This call opens and closes its own connection and replaces colparam. colparam is

@@ -26,7 +26,6 @@ Namespace TTSeqCreator
             '**********************************************************************************************
             Try
                 strUniqueId = UniqueId
-                Dim colPar As New Collection
                 Dim ColType As New Collection
                 ColType.Add("@Purpose")
                 ColType.Add("@Location")
@@ -50,17 +49,13 @@ Namespace TTSeqCreator
             '**********************************************************************************************
             strUniqueId = UniqueId
             Dim NextVal As Long
-            Dim i As Integer
-            Dim colPar As New Collection
             Dim ColType As Collection
 
             Randomize()
             Dim MyValue As String
-            Dim strSeqDetail As String
             Dim CollSeqDetails As Collection
             Dim dColumnaddHead As DataColumnCollection
             Dim dRow As DataRow
-            Dim colDataType As Type
 
 
             Try
@@ -189,17 +184,13 @@ Namespace TTSeqCreator
             '**********************************************************************************************
             strUniqueId = UniqueId
             Dim NextVal As Long
-            Dim i As Integer
-            Dim colPar As New Collection
             Dim ColType As Collection
 
             Randomize()
             Dim MyValue As String
-            Dim strSeqDetail As String
             Dim CollSeqDetails As Collection
             Dim dColumnaddHead As DataColumnCollection
             Dim dRow As DataRow
-            Dim colDataType As Type
 
 
             Try
@@ -408,13 +399,8 @@ Namespace TTSeqCreator
             Try
                 strUniqueId = UniqueId
 
-                Dim DSObj1 As New DataSet
-                Dim ColParam1 As New Collection
                 Dim ColType As New Collection
                 Dim DSobj As New DataSet
-                Dim strValues1(2) As String
-                strValues1(0) = "-1"
-                Dim MyValue As String = Value
 
                 colparam = New Collection
                 ' Parameter names and values are matched by position. Both lists must keep the
@@ -422,7 +408,7 @@ Namespace TTSeqCreator
                 ColType.Add("@NVal")
                 ColType.Add("@Purpose")
                 ColType.Add("@Location")
-                colparam.Add(MyValue)
+                colparam.Add(Value)
                 colparam.Add(strPurpose)
                 colparam.Add(StrLocation)
 

@@ -40,7 +40,6 @@ Public Class TTUnAuthorized
     End Function
     Public Function FnInsertUnAuth(ByVal StrUniqID As String, ByVal ScrID As String, ByVal Mainval As String, ByVal OprBrID As String, ByVal LstDipFlds As String, ByVal CrtdBy As String, ByVal CrtdDt As String, ByVal Xmlstr As String) As String()
         Try
-            Dim ds As New DataSet
             colparamName = New Collection()
             colparamName.Add("@p_ScrID")
             colparamName.Add("@p_MainVal")
@@ -205,7 +204,6 @@ Public Class TTUnAuthorized
         dsobj = New DataSet
         Dim ErrStatus As String
         Dim ArgsArray(2) As String
-        Dim dsDet As New DataSet
         Try
             colparam = New Collection
             colparam.Add(ScrID)
@@ -495,7 +493,6 @@ Public Class TTUnAuthorized
 #Region "489 Check Appr Exist"
     Public Function FnChkApprv(ByVal StrUnqID As String, ByVal ScrID As String) As String()
         dsobj = New DataSet
-        Dim dsDet As New DataSet
         Dim ErrStatus As String
         Dim ArgsArray(2) As String
         Try

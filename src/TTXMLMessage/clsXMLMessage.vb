@@ -235,7 +235,7 @@ Namespace TTXMLMessage
             Try
                 Dim StrOut As New StringBuilder
                 Dim stream As New StringWriter(StrOut)
-                Dim xmlStr, xmlHdrStr, xmlTableStr, xmlTableChildStr As String
+                Dim xmlStr, xmlHdrStr, xmlTableChildStr As String
                 Dim TableLen As Integer
 
                 Dim strTmp As String
@@ -266,10 +266,7 @@ Namespace TTXMLMessage
             Try
                 Dim StrOut As New StringBuilder
                 Dim stream As StringWriter
-                Dim xmlStr, xmlHdrStr, xmlTableStr, xmlTableChildStr As String
-                Dim TableLen As Integer
-
-                Dim strTmp As String
+                Dim xmlStr As String
 
                 stream = New StringWriter(StrOut)
                 dsHdr.WriteXml(stream)
@@ -389,7 +386,6 @@ Namespace TTXMLMessage
             Dim m_root As XmlElement
             Dim xPath As String
             Dim objErrNode As XmlNode
-            Dim uValue As String
             Dim xmlStr As String
             Try
 
@@ -467,7 +463,6 @@ Namespace TTXMLMessage
             Dim errNode As XmlNode
 
             Dim m_root As XmlElement
-            Dim nodelist As XmlNodeList
 
             Dim StrErrMsg As String
 
