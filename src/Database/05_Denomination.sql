@@ -1,5 +1,5 @@
 -- Currencies, their denominations, and the denominations counted in a bank-book transaction or a
--- vault (TTDenomination.clsDenomination). No job writes the masters.
+-- vault (TTDenomination.clsDenomination). The library only reads the masters.
 CREATE TABLE IF NOT EXISTS CSH_Currency (
   CyID VARCHAR(10) PRIMARY KEY,
   CyName VARCHAR(50) NULL
